@@ -9,6 +9,8 @@ Public Class InputBox
 	Inherits System.Windows.Forms.Form
 
 	Dim Title As String
+	' Texts for the captions, from <language>.txt in the program's folder.
+	Shared trans As New TranslationClass(Application.StartupPath)
 	Const ActionTypePath As Integer = 0, ActionTypeFile As Integer = 1
 	''' <summary>
 	''' Starts in folder mode. Only InputFileName switches it to file mode.

@@ -66,7 +66,7 @@ Do
 	Catch ex As Exception
 		Debug.WriteLine(Now & ": " & id.ToString & " " & v.Substring(0, v.Length - 1))
 	End Try
-Loop Until s = Nothing
+Loop Until s Is Nothing
 r.Close()
 
 Dim k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser
