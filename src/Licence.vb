@@ -93,6 +93,7 @@ Public Class Licence
 		Dim reader As New XmlTextReader(Filename)
 		reader.XmlResolver = Nothing
 		_xmlDoc.Load(reader)
+		reader.Close()
 
 		Dim xmlSignatureList As XmlNodeList 
 		xmlSignatureList = _xmlDoc.GetElementsByTagName("Signature")
