@@ -44,11 +44,6 @@ Public Class InputBoxTests
 		f.Controls.OfType(Of Button).First(Function(b) b.Text = text).PerformClick()
 	End Sub
 
-	''' <summary>Mono shows a common dialog in a form whose field owner holds the dialog object.</summary>
-	Private Shared Function Owner(Of T)(f As Form) As T
-		Return f.GetType.GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
-	End Function
-
 	''' <summary>Clicks "..." later, so that the next tick can drive the nested dialog it opens.</summary>
 	Private Shared Sub ClickActionLater(f As Form)
 		f.BeginInvoke(New Action(Sub() Click(f, "ActionButton")))
@@ -130,7 +125,8 @@ Public Class InputBoxTests
 			Assert.Equal(IO.Path.Combine(folder, "neu.txt"), Drive(Function() InputBox.InputFileName("Datei?", True, DefaultValue:=entry),
 				AddressOf ClickActionLater,
 				Sub(f)
-					Dim dialog As OpenFileDialog = Owner(Of OpenFileDialog)(f)
+					' Mono shows a common dialog in a form whose field owner holds the dialog object.
+					Dim dialog As OpenFileDialog = f.GetType.GetField("owner", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
 					Assert.Equal("(*.txt)|*.txt|All|*.*", dialog.Filter)
 					Assert.Equal(folder, dialog.InitialDirectory)
 					' The file name box shows the current entry's name; the user types another.
