@@ -18,142 +18,147 @@ Public Class InputBox
 	Dim _ActionType As Integer = ActionTypePath
 
 	Public Shared Function EingabeText(Prompt As String, MayCancel As Boolean, Optional Title As String = Nothing, Optional DefaultValue As String = "") As String
-		Dim eb As New InputBox
+		Using eb As New InputBox
 
-		eb.OK.Text = trans.late(14, "Ok")
-		eb.Cancel.Text = trans.late(15, "Abbrechen")
-		eb.EingabeTextBox.Visible = True
-		eb.AuswahlListeBox.Visible = False
-		eb.TextBox2.Visible = False
-		eb.ActionButton.Visible = False
-		eb.Label1.Text = Prompt
-		eb.EingabeTextBox.Text = DefaultValue
-		eb.Cancel.Visible = MayCancel
-		' With no Cancel button the close box is hidden too, and OnClosing then blocks every close
-		' that is not OK.
-		eb.ControlBox = MayCancel
-		If Title Is Nothing Then
-			eb.Text = Application.ProductName
-		Else
-			eb.Text = Title
-		End If
+			eb.OK.Text = trans.late(14, "Ok")
+			eb.Cancel.Text = trans.late(15, "Abbrechen")
+			eb.EingabeTextBox.Visible = True
+			eb.AuswahlListeBox.Visible = False
+			eb.TextBox2.Visible = False
+			eb.ActionButton.Visible = False
+			eb.Label1.Text = Prompt
+			eb.EingabeTextBox.Text = DefaultValue
+			eb.Cancel.Visible = MayCancel
+			' With no Cancel button the close box is hidden too, and OnClosing then blocks every close
+			' that is not OK.
+			eb.ControlBox = MayCancel
+			If Title Is Nothing Then
+				eb.Text = Application.ProductName
+			Else
+				eb.Text = Title
+			End If
 
-		Dim Result As DialogResult = eb.ShowDialog
-		Select Case Result
-			Case Windows.Forms.DialogResult.OK
-				Return eb.EingabeTextBox.Text
-			Case Else
-				' Nothing rather than an empty string, so callers can tell a cancel from an empty
-				' entry.
-				Return Nothing
-		End Select
+			Dim Result As DialogResult = eb.ShowDialog
+			Select Case Result
+				Case Windows.Forms.DialogResult.OK
+					Return eb.EingabeTextBox.Text
+				Case Else
+					' Nothing rather than an empty string, so callers can tell a cancel from an empty
+					' entry.
+					Return Nothing
+			End Select
+		End Using
 	End Function
 
 	Public Shared Function AuswahlListe(Prompt As String, MayCancel As Boolean, SelectionList As List(Of String), Optional Style As ComboBoxStyle = ComboBoxStyle.DropDownList,
 	Optional Title As String = Nothing, Optional DefaultValue As String = Nothing) As String
-		With New InputBox
-			.OK.Text = trans.late(14, "Ok")
-			.Cancel.Text = trans.late(15, "Abbrechen")
-			.EingabeTextBox.Visible = False
-			.TextBox2.Visible = False
-			.ActionButton.Visible = False
-			.AuswahlListeBox.DropDownStyle = Style
-			.AuswahlListeBox.Visible = True
-			.Label1.Text = Prompt
-			.AuswahlListeBox.DataSource = SelectionList
-			' With no DefaultValue the first entry is selected. An empty list leaves nothing
-			' selected.
-			If DefaultValue Is Nothing Then
-				If SelectionList.Count >= 1 Then
-					.AuswahlListeBox.SelectedItem = SelectionList(0)
-				End If
-			Else
-				.AuswahlListeBox.SelectedItem = DefaultValue
-			End If
-			.Cancel.Visible = MayCancel
-			.ControlBox = MayCancel
-			If Title Is Nothing Then
-				.Text = Application.ProductName
-			Else
-				.Text = Title
-			End If
-
-			Dim Result As DialogResult = .ShowDialog
-			Select Case Result
-				Case Windows.Forms.DialogResult.OK
-					' In DropDown style the user can type text that is not in the list.
-					' SelectedItem is then Nothing and the typed text is returned.
-					If .AuswahlListeBox.SelectedItem Is Nothing = False Then
-						Return .AuswahlListeBox.SelectedItem.ToString
-					Else
-						Return .AuswahlListeBox.Text
+		Using eb As New InputBox
+			With eb
+				.OK.Text = trans.late(14, "Ok")
+				.Cancel.Text = trans.late(15, "Abbrechen")
+				.EingabeTextBox.Visible = False
+				.TextBox2.Visible = False
+				.ActionButton.Visible = False
+				.AuswahlListeBox.DropDownStyle = Style
+				.AuswahlListeBox.Visible = True
+				.Label1.Text = Prompt
+				.AuswahlListeBox.DataSource = SelectionList
+				' With no DefaultValue the first entry is selected. An empty list leaves nothing
+				' selected.
+				If DefaultValue Is Nothing Then
+					If SelectionList.Count >= 1 Then
+						.AuswahlListeBox.SelectedItem = SelectionList(0)
 					End If
-				Case Else
-					Return Nothing
-			End Select
-		End With
+				Else
+					.AuswahlListeBox.SelectedItem = DefaultValue
+				End If
+				.Cancel.Visible = MayCancel
+				.ControlBox = MayCancel
+				If Title Is Nothing Then
+					.Text = Application.ProductName
+				Else
+					.Text = Title
+				End If
+
+				Dim Result As DialogResult = .ShowDialog
+				Select Case Result
+					Case Windows.Forms.DialogResult.OK
+						' In DropDown style the user can type text that is not in the list.
+						' SelectedItem is then Nothing and the typed text is returned.
+						If .AuswahlListeBox.SelectedItem Is Nothing = False Then
+							Return .AuswahlListeBox.SelectedItem.ToString
+						Else
+							Return .AuswahlListeBox.Text
+						End If
+					Case Else
+						Return Nothing
+				End Select
+			End With
+		End Using
 	End Function
 
 	Public Shared Function InputPath(Prompt As String, MayCancel As Boolean, Optional Title As String = Nothing, Optional DefaultValue As String = "") As String
-		Dim eb As New InputBox
+		Using eb As New InputBox
 
-		eb.OK.Text = trans.late(14, "Ok")
-		eb.Cancel.Text = trans.late(15, "Abbrechen")
-		eb.EingabeTextBox.Visible = False
-		eb.AuswahlListeBox.Visible = False
-		eb.TextBox2.Visible = True
-		eb.ActionButton.Visible = True
-		eb.Label1.Text = Prompt
-		eb.TextBox2.Text = DefaultValue
-		eb.Cancel.Visible = MayCancel
-		eb.ControlBox = MayCancel
-		If Title Is Nothing Then
-			eb.Text = Application.ProductName
-		Else
-			eb.Text = Title
-		End If
-		' The raw Title, which may be Nothing, is kept for the folder browser description and the
-		' file dialog title.
-		eb.Title = Title
+			eb.OK.Text = trans.late(14, "Ok")
+			eb.Cancel.Text = trans.late(15, "Abbrechen")
+			eb.EingabeTextBox.Visible = False
+			eb.AuswahlListeBox.Visible = False
+			eb.TextBox2.Visible = True
+			eb.ActionButton.Visible = True
+			eb.Label1.Text = Prompt
+			eb.TextBox2.Text = DefaultValue
+			eb.Cancel.Visible = MayCancel
+			eb.ControlBox = MayCancel
+			If Title Is Nothing Then
+				eb.Text = Application.ProductName
+			Else
+				eb.Text = Title
+			End If
+			' The raw Title, which may be Nothing, is kept for the folder browser description and the
+			' file dialog title.
+			eb.Title = Title
 
-		Dim dr As DialogResult = eb.ShowDialog
-		Select Case dr
-			Case Windows.Forms.DialogResult.OK
-				Return eb.TextBox2.Text
-			Case Else
-				Return Nothing
-		End Select
+			Dim dr As DialogResult = eb.ShowDialog
+			Select Case dr
+				Case Windows.Forms.DialogResult.OK
+					Return eb.TextBox2.Text
+				Case Else
+					Return Nothing
+			End Select
+		End Using
 	End Function
 
 	Public Shared Function InputFileName(Prompt As String, MayCancel As Boolean, Optional Title As String = Nothing, Optional DefaultValue As String = "") As String
-		Dim eb As New InputBox
+		Using eb As New InputBox
 
-		eb.ActionType = ActionTypeFile
+			eb.ActionType = ActionTypeFile
 
-		eb.OK.Text = trans.late(14, "Ok")
-		eb.Cancel.Text = trans.late(15, "Abbrechen")
-		eb.EingabeTextBox.Visible = False
-		eb.AuswahlListeBox.Visible = False
-		eb.TextBox2.Visible = True
-		eb.ActionButton.Visible = True
-		eb.Label1.Text = Prompt
-		eb.TextBox2.Text = DefaultValue
-		eb.Cancel.Visible = MayCancel
-		eb.ControlBox = MayCancel
-		If Title Is Nothing Then
-			eb.Text = Application.ProductName
-		Else
-			eb.Text = Title
-		End If
-		eb.Title = Title
+			eb.OK.Text = trans.late(14, "Ok")
+			eb.Cancel.Text = trans.late(15, "Abbrechen")
+			eb.EingabeTextBox.Visible = False
+			eb.AuswahlListeBox.Visible = False
+			eb.TextBox2.Visible = True
+			eb.ActionButton.Visible = True
+			eb.Label1.Text = Prompt
+			eb.TextBox2.Text = DefaultValue
+			eb.Cancel.Visible = MayCancel
+			eb.ControlBox = MayCancel
+			If Title Is Nothing Then
+				eb.Text = Application.ProductName
+			Else
+				eb.Text = Title
+			End If
+			eb.Title = Title
 
-		Dim dr As DialogResult = eb.ShowDialog
-		Select Case dr
-			Case Windows.Forms.DialogResult.OK
-				Return eb.TextBox2.Text
-			Case Else
-				Return Nothing
-		End Select
+			Dim dr As DialogResult = eb.ShowDialog
+			Select Case dr
+				Case Windows.Forms.DialogResult.OK
+					Return eb.TextBox2.Text
+				Case Else
+					Return Nothing
+			End Select
+		End Using
 	End Function
 
 	Public Sub New()

@@ -20,7 +20,9 @@ _Company = Company
 Dim k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser
 Dim tmp As String
 Try
-tmp = k.CreateSubKey("Software").CreateSubKey(_Company).CreateSubKey(_AppName).GetValue("Language", "de").ToString
+Using key As Microsoft.Win32.RegistryKey = k.CreateSubKey("Software\" & _Company & "\" & _AppName)
+	tmp = key.GetValue("Language", "de").ToString
+End Using
 Catch ex As Exception
 tmp = "de"
 End Try
@@ -41,36 +43,39 @@ _Language = value
 Dim f As String = _Path & "\" & _Language & ".txt"
 If IO.File.Exists(f) = False Then Return
 
-Dim r As New IO.StreamReader(f)
-Dim s As String = Nothing
-_List.Clear()
+Using r As New IO.StreamReader(f)
+	Dim s As String = Nothing
+	_List.Clear()
 
-Do
-	s = r.ReadLine
-	If s = Nothing Then Continue Do
-	If s.Length = 0 Then Continue Do
-	If s.StartsWith("#") Then Continue Do
+	Do
+		s = r.ReadLine
+		If s = Nothing Then Continue Do
+		If s.Length = 0 Then Continue Do
+		If s.StartsWith("#") Then Continue Do
 
-	' The line format is id, "text". For example, 14, "Ok" maps 14 to Ok. The text
-	' starts after the first quote following the comma and drops the last
-	' character of the trimmed line.
-	Dim p As Integer = s.IndexOf(",")
-	If p = -1 Then Continue Do ' keine gültige Zeile
-	Dim id As Integer = Integer.Parse(s.Substring(0, p))
-	p = s.IndexOf(PilleGans, p + 1)
-	Dim v As String = s.TrimEnd.Substring(p + 1)
-	Try
-		' If an id appears twice, the first entry is kept and the later one only
-		' goes to debug output.
-		_List.Add(id, v.Substring(0, v.Length - 1))
-	Catch ex As Exception
-		Debug.WriteLine(Now & ": " & id.ToString & " " & v.Substring(0, v.Length - 1))
-	End Try
-Loop Until s Is Nothing
-r.Close()
+		' The line format is id, "text". For example, 14, "Ok" maps 14 to Ok. The text
+		' starts after the first quote following the comma and drops the last
+		' character of the trimmed line.
+		Dim p As Integer = s.IndexOf(",")
+		If p = -1 Then Continue Do ' keine gültige Zeile
+		Dim id As Integer
+		If Integer.TryParse(s.Substring(0, p), id) = False Then Continue Do
+		p = s.IndexOf(PilleGans, p + 1)
+		Dim v As String = s.TrimEnd.Substring(p + 1)
+		Try
+			' If an id appears twice, the first entry is kept and the later one only
+			' goes to debug output.
+			_List.Add(id, v.Substring(0, v.Length - 1))
+		Catch ex As Exception
+			Debug.WriteLine(Now & ": " & id.ToString & " " & v.Substring(0, v.Length - 1))
+		End Try
+	Loop Until s Is Nothing
+End Using
 
 Dim k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser
-            k.CreateSubKey("Software").CreateSubKey(_Company).CreateSubKey(_AppName).SetValue("Language", value)
+            Using key As Microsoft.Win32.RegistryKey = k.CreateSubKey("Software\" & _Company & "\" & _AppName)
+                key.SetValue("Language", value)
+            End Using
             k = Nothing
 End Set
 End Property
