@@ -1,7 +1,7 @@
 Public Class TranslationClass
     Private _List As New Dictionary(Of Integer, String) ' id, Default-Text
     Private _Path As String
-    Const PilleGans As Char = ControlChars.Quote
+    Const QuoteChar As Char = ControlChars.Quote
     Private neueZeile As String = Environment.NewLine
 Private _Language As String = ""
 
@@ -60,7 +60,7 @@ Using r As New IO.StreamReader(f)
 		If p = -1 Then Continue Do ' keine gültige Zeile
 		Dim id As Integer
 		If Integer.TryParse(s.Substring(0, p), id) = False Then Continue Do
-		p = s.IndexOf(PilleGans, p + 1)
+		p = s.IndexOf(QuoteChar, p + 1)
 		Dim v As String = s.TrimEnd.Substring(p + 1)
 		Try
 			' If an id appears twice, the first entry is kept and the later one only
@@ -87,7 +87,7 @@ If _Language.Length > 0 Then
             ' collects texts still to translate.
             _List.Add(id, [default])
             Dim f As String = _Path & "\" & _Language & ".txt"
-            My.Computer.FileSystem.WriteAllText(f, id & ", " & PilleGans & [default] & PilleGans & neueZeile, True)
+            My.Computer.FileSystem.WriteAllText(f, id & ", " & QuoteChar & [default] & QuoteChar & neueZeile, True)
 End If
 Return [default]
 End Function
