@@ -17,16 +17,14 @@ _Path = path
 _AppName = AppName
 _Company = Company
 
-Dim k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser
 Dim tmp As String
 Try
-Using key As Microsoft.Win32.RegistryKey = k.CreateSubKey("Software\" & _Company & "\" & _AppName)
+Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\" & _Company & "\" & _AppName)
 	tmp = key.GetValue("Language", "de").ToString
 End Using
 Catch ex As Exception
 tmp = "de"
 End Try
-k = Nothing
 
 Language = tmp
 End Sub
@@ -72,11 +70,9 @@ Using r As New IO.StreamReader(f)
 	Loop Until s Is Nothing
 End Using
 
-Dim k As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser
-            Using key As Microsoft.Win32.RegistryKey = k.CreateSubKey("Software\" & _Company & "\" & _AppName)
+            Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\" & _Company & "\" & _AppName)
                 key.SetValue("Language", value)
             End Using
-            k = Nothing
 End Set
 End Property
 
