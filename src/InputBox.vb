@@ -199,8 +199,8 @@ Public Class InputBox
 				TextBox2.Text = fld.SelectedPath
 			Case Else
 
-				Dim fld As New OpenFileDialog
-				With fld
+				Dim ofd As New OpenFileDialog
+				With ofd
 					' Reset comes first so that it does not undo the settings below.
 					.Reset()
 					.CheckFileExists = True
@@ -225,8 +225,8 @@ Public Class InputBox
 					.Title = Title
 					.FileName = IO.Path.GetFileName(TextBox2.Text)
 				End With
-				If fld.ShowDialog <> Windows.Forms.DialogResult.OK Then Return
-				TextBox2.Text = fld.FileName
+				If ofd.ShowDialog <> Windows.Forms.DialogResult.OK Then Return
+				TextBox2.Text = ofd.FileName
 		End Select
 	End Sub
 End Class
